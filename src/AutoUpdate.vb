@@ -87,7 +87,7 @@ Public Class AutoUpdate
     End Sub
     Private Sub WebBrowser1_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBData.DocumentCompleted
         HttpWait = True
-        If WBData.DocumentTitle.ToUpper = "【EXAMPLE SOFT】VB.NET アップデート" = False Then
+        If WBData.Document.Title.ToUpper = "【EXAMPLE SOFT】VB.NET アップデート" = False Then
             TimeOut = True
         End If
     End Sub
