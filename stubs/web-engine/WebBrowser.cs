@@ -25,7 +25,7 @@ namespace Mono.WebKit
 
         internal void Go(string url)
         {
-            SynchronizationContext ui = SynchronizationContext.Current;
+            SynchronizationContext ui = new System.Windows.Forms.WindowsFormsSynchronizationContext();
             new Thread(() =>
             {
                 string title = "";
