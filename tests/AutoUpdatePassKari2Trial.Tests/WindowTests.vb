@@ -94,7 +94,7 @@ Public Class WindowTests
                 Click(form, "CancelBtn")
                 WaitClosed(form)
                 File.Delete(Path.Combine(AppFolder, "new.txt"))
-                Directory.Delete(Path.Combine(AppFolder, "data"), True)
+                If Directory.Exists(Path.Combine(AppFolder, "data")) Then Directory.Delete(Path.Combine(AppFolder, "data"), True)
             End Try
             form = Open(site.Port)
             Assert.Equal("更新ファイルがありません。", Find(form, "GBUpdate").Text)
