@@ -156,9 +156,9 @@ Public Class XML_Class
             Next
             ReDim f.Update(n.ChildNodes.Item(3).ChildNodes.Count - 1)
             For i As Integer = 0 To n.ChildNodes.Item(3).ChildNodes.Count - 1
-                ' CDbl parses with the current culture, so the decimal separator depends on the
-                ' machine. Non-numeric text throws InvalidCastException.
-                f.Update(i) = CDbl(n.ChildNodes.Item(3).ChildNodes.Item(i).InnerText)
+                ' Parsed with the invariant culture, so the decimal separator is a dot on every
+                ' machine. Non-numeric text throws FormatException.
+                f.Update(i) = Double.Parse(n.ChildNodes.Item(3).ChildNodes.Item(i).InnerText, System.Globalization.CultureInfo.InvariantCulture)
             Next
             list.Add(f)
         Next

@@ -16,7 +16,7 @@ Public Class XmlClassTests
     Public Sub ReadsTotalNotesAndFiles()
         Dim xml As XML_Class = Open("<updates total=""3""><verdate>" & vbTab & "1.0.3 の修正</verdate>" &
             "<file name=""main""><server>updates.example</server><version>1.0.3</version>" &
-            "<local><path>a.txt</path><path>data\words.txt</path></local><update><no>3</no><no>2</no></update></file></updates>")
+            "<local><path>a.txt</path><path>data\words.txt</path></local><update><no>3</no><no>2.5</no></update></file></updates>")
         xml.XMLSNode("/updates")
         Assert.Equal("3", xml.GetNodeVal("total"))
         Assert.Equal(vbTab & "1.0.3 の修正", xml.GetNodeNodeVal().Single().Contents)
@@ -25,7 +25,15 @@ Public Class XmlClassTests
         Assert.Equal("updates.example", f.Server)
         Assert.Equal("1.0.3", f.Version)
         Assert.Equal({"a.txt", "data\words.txt"}, f.Local)
-        Assert.Equal({3.0, 2.0}, f.Update)
+        Assert.Equal({3.0, 2.5}, f.Update)
+        ' The list is written with a dot, whatever the machine's culture.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal({3.0, 2.5}, xml.GetFiles().Single().Update)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -37,6 +45,6 @@ Public Class XmlClassTests
         xml.XMLSNode("/updates")
         Assert.Throws(Of NullReferenceException)(Function() xml.GetNodeVal("nothing"))
         Assert.Throws(Of NullReferenceException)(Function() xml.GetNodeNodeVal())
-        Assert.Throws(Of InvalidCastException)(Function() xml.GetFiles())
+        Assert.Throws(Of FormatException)(Function() xml.GetFiles())
     End Sub
 End Class
