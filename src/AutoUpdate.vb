@@ -122,10 +122,12 @@ Public Class AutoUpdate
                             XMLstring = User.GetAppPath() & "\" & xml.Local(i) : XMLData = "http://" & DownloadFile & xml.Version & "/" & xml.Local(i).Replace("\", "/")
                             If IsInsideFolder(User.GetAppPath(), XMLstring) Then
                                 FileTextBox.Text &= "Downloading " & xml.Local(i) & vbCrLf
-                                If System.IO.File.Exists(XMLstring) Then
-                                    System.IO.File.Delete(XMLstring)
+                                If System.IO.File.Exists(XMLstring & ".new") Then
+                                    System.IO.File.Delete(XMLstring & ".new")
                                 End If
-                                My.Computer.Network.DownloadFile(XMLData, XMLstring, "UPDATE_USER", "UPDATE_PASSWORD")
+                                ' 隣に落としてから置き換えるので、失敗しても元のファイルは残る
+                                My.Computer.Network.DownloadFile(XMLData, XMLstring & ".new", "UPDATE_USER", "UPDATE_PASSWORD")
+                                System.IO.File.Copy(XMLstring & ".new", XMLstring, True) : System.IO.File.Delete(XMLstring & ".new")
                             End If
                         End If
                         ProgressBar.Value = (i + 1)
