@@ -115,7 +115,7 @@ Public Class AutoUpdate
             If UpdateTotal > My.Settings.LastUpdate Then
                 Dim FileDetailList As List(Of XMLClass.XML_Class.FileDetails) = XMLClass.GetFiles()
                 For Each xml As XMLClass.XML_Class.FileDetails In FileDetailList
-                    Updated = True : FileTextBox.Text = ""
+                    FileTextBox.Text = ""
                     ProgressBar.Minimum = 0 : ProgressBar.Maximum = xml.Local.Length()
                     For i = 0 To xml.Local.Length() - 1
                         If xml.Local(i) <> Nothing AndAlso xml.Update(i) > My.Settings.LastUpdate Then
@@ -128,6 +128,7 @@ Public Class AutoUpdate
                                 ' 隣に落としてから置き換えるので、失敗しても元のファイルは残る
                                 My.Computer.Network.DownloadFile(XMLData, XMLstring & ".new", "UPDATE_USER", "UPDATE_PASSWORD")
                                 System.IO.File.Copy(XMLstring & ".new", XMLstring, True) : System.IO.File.Delete(XMLstring & ".new")
+                                Updated = True
                             End If
                         End If
                         ProgressBar.Value = (i + 1)

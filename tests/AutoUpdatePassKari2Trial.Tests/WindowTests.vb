@@ -103,6 +103,30 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub ApplyFailsKeepingTheFileAndLastUpdateWhenNothingIsDownloaded()
+        Dim kept As String = Path.Combine(AppFolder, "kept.txt")
+        File.WriteAllText(kept, "元の内容")
+        Try
+            ' kept.txt is newer in the list but missing from the site; old.txt is not newer than LastUpdate.
+            For Each files As String In {"<local><n>kept.txt</n></local><update><n>3</n></update>", "<local><n>old.txt</n></local><update><n>2</n></update>"}
+                Using site As New UpdateSite(3, "<file name=""PassKari2Trial""><server>updates.example</server><version>1.0.3</version>" & files & "</file>")
+                    site.Write("files/vbnet/passkari2_trial/1.0.3/old.txt", "内容 old.txt")
+                    Dim form As AutoUpdate = Open(site.Port, 2)
+                    Click(form, "DoneBtn")
+                    Dim message As String = Find(form, "GBUpdate").Text
+                    Click(form, "CancelBtn")
+                    WaitClosed(form)
+                    Assert.Equal("更新に失敗しました。", message)
+                End Using
+                Assert.Equal("元の内容", File.ReadAllText(kept))
+                Assert.Equal(2.0, Settings.LastUpdate)
+            Next
+        Finally
+            File.Delete(kept)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConnectionCheckFailsOnAnotherTitleOrNoServer()
         Using site As New UpdateSite(2, title:="Another page")
             Assert.StartsWith(NotConnected, CheckConnection(site.Port))
