@@ -50,7 +50,7 @@ Public Class AutoUpdate
                     UpdateXMLData = Detail.Contents : UpdateXMLData = Replace(UpdateXMLData, Chr(9), "", 1, -1, CompareMethod.Text)
                 Next
                 If UpdateTotal > My.Settings.LastUpdate Then
-                    DoneBtn.Enabled = True : GBUpdate.Text = "更新ファイルがあります。" : FileTextBox.Text = UpdateXMLData
+                    DoneBtn.Enabled = True : Timer.Enabled = False : GBUpdate.Text = "更新ファイルがあります。" : FileTextBox.Text = UpdateXMLData
                 Else
                     GBUpdate.Text = "更新ファイルがありません。" : Canceled = True
                 End If
@@ -83,7 +83,7 @@ Public Class AutoUpdate
         Me.Close()
     End Sub
     Private Sub CancelBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelBtn.Click
-        Canceled = True
+        Canceled = True : Timer.Enabled = True
     End Sub
     Private Sub WebBrowser1_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBData.DocumentCompleted
         HttpWait = True

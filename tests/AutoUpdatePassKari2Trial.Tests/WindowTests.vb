@@ -54,6 +54,11 @@ Public Class WindowTests
             Assert.Equal("更新ファイルがあります。", Find(form, "GBUpdate").Text)
             Assert.Equal("Ver 2 の修正", Find(form, "FileTextBox").Text)
             Assert.True(Find(form, "DoneBtn").Enabled)
+            ' The minute the connection check may take runs out, and the window still waits for the user.
+            GetType(AutoUpdate).GetField("TimeDelay", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, 0)
+            Dim until As Date = Now.AddSeconds(2)
+            While Now < until : Application.DoEvents() : End While
+            Assert.False(form.IsDisposed)
             Click(form, "CancelBtn")
             WaitClosed(form)
 
