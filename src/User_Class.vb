@@ -498,21 +498,24 @@ Public Class User_Class
         'バッファをおいて読み込み、書き込む
         Dim bufSize As Integer = 1024
         Dim buffer(bufSize - 1) As Byte
-        Do
-            ' With a wrong key, the final read throws CryptographicException after part of the
-            ' output has already been written.
-            Dim readSize As Integer = inStream.Read(buffer, 0, bufSize)
-            If readSize = 0 Then
-                Exit Do
-            End If
-            outFs.Write(buffer, 0, readSize)
-        Loop
-
-        '閉じる
-        outFs.Close()
-        inStream.Close()
-        decryptor.Dispose()
-        inFs.Close()
+        Try
+            Do
+                ' With a wrong key, the final read throws CryptographicException after part of the
+                ' output has already been written.
+                Dim readSize As Integer = inStream.Read(buffer, 0, bufSize)
+                If readSize = 0 Then
+                    Exit Do
+                End If
+                outFs.Write(buffer, 0, readSize)
+            Loop
+        Finally
+            '閉じる
+            ' The files first: after a failed read, closing inStream throws again.
+            outFs.Close()
+            inFs.Close()
+            inStream.Close()
+            decryptor.Dispose()
+        End Try
 
     End Sub
 
