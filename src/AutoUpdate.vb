@@ -4,7 +4,7 @@ Public Class AutoUpdate
     Private WithEvents Timer As Timer
     Private TimeDelay As Integer
     Private HttpWait, TimeOut, Canceled As Boolean
-    Private Setup, Updated As Boolean : Private Reserved As Boolean
+    Private Updated As Boolean
 
 #Region "クラス"
     Private Sub AutoUpdate_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
@@ -29,7 +29,7 @@ Public Class AutoUpdate
             Application.DoEvents()
             If TimeOut = True Then
                 GBUpdate.Text = "インターネットが接続されていない、または更新処理に不都合がおきています。" : TimeOut = False
-                TimeDelay = TimeOutlen / 6 : Timer.Interval = 1000 : Timer.Enabled = True : TimeDelay = TimeOutlen / 2
+                Timer.Interval = 1000 : Timer.Enabled = True : TimeDelay = TimeOutlen / 2
                 While TimeOut = False And Canceled = False
                     Application.DoEvents()
                 End While
@@ -85,7 +85,7 @@ Public Class AutoUpdate
     Private Sub CancelBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelBtn.Click
         Canceled = True : Timer.Enabled = True
     End Sub
-    Private Sub WebBrowser1_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBData.DocumentCompleted
+    Private Sub WBData_DocumentCompleted(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs) Handles WBData.DocumentCompleted
         HttpWait = True
         If WBData.Document.Title.ToUpper = "【EXAMPLE SOFT】VB.NET アップデート" = False Then
             TimeOut = True
